@@ -43,6 +43,7 @@ Module Program
         Finally
             server.Kill(True)
         End Try
+        IO.Directory.Delete(music, True)
         Console.WriteLine($"{passed} passed, {failed} failed")
         Return If(failed > 0, 1, 0)
     End Function
