@@ -27,6 +27,7 @@ Public Class streaming_a_download
             name = Web.HttpUtility.UrlDecode(Request.QueryString("dl_dn").ToString())
             dpath = Web.HttpUtility.UrlDecode(Request.QueryString("dl_dpath").ToString())
             vpath = Web.HttpUtility.UrlDecode(Request.QueryString("dl_vpath").ToString())
+            If Not Path.GetFullPath(dpath + vpath + "\").StartsWith(Environ("MUSIC")) Then Throw New UnauthorizedAccessException()
             scanFile(dpath, vpath, fileListOrigi)
             If dls = "ny" Then
                 tabStyle = "style=""display:block"""

@@ -37,6 +37,7 @@ Module Program
             Check("mp3 part", Has(ny, "display:block", ">c<", "格式:.mp3"))
             Dim links = Text.RegularExpressions.Regex.Matches(ny, "href=""(../../access_res_music(/[^""]+))""")
             Check("downloads", links.Count = 3 AndAlso links.All(Function(l) Fetch(l.Groups(1).Value) = IO.File.ReadAllText(music & l.Groups(2).Value)))
+            Check("outside MUSIC", Has(Fetch(query.Replace("track", "..")), "<h1>未知</h1>"))
             Check("no query string", Has(Fetch(""), "<h1>未知</h1>", "<p>未知</p>"))
         Catch ex As Exception
             Check(ex.Message, False)
