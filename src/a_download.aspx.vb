@@ -17,7 +17,6 @@ Public Class streaming_a_download
     Public fileListOrigi As String
     Public fileListMP3 As String
 
-    Private tmp As String
     Public scanCount As Integer
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
